@@ -10,7 +10,7 @@ Partial Public Class ExampleLibrary
     Public EntityPluginTagType As String = "!*.*"
     Public EntityPluginDiscription As Object = "This plugin will load the a standard XML plugin, in an easy to view format."
     Public EntityPluginMapNumber As Integer
-    Public halomap As H2Map.Halo2Map 'This is for connecting to the main applications map class
+    Public halomap As New H2Map.Halo2Map 'This is for connecting to the main applications map class
     'Set changes made to false on load and true when some part of the UI is changed (Must be applied on every editable control)
     Public changesMade As Boolean = False 'This is used to see if changes have been made and warn the user before running another tag
     Public plugin_struct() As TAG_STRUCT
@@ -28,7 +28,7 @@ Partial Public Class ExampleLibrary
         End Function
         Function Value(ByVal name As String) As VALUE_STRUCT
             Dim x As Integer
-            While (values(x).name <> name)
+            While (x < values.Length AndAlso values(x).name <> name)
                 x += 1
             End While
             If (x = values.Length) Then
@@ -685,7 +685,7 @@ Partial Public Class ExampleLibrary
         fs = Nothing
         Return returnVal
     End Function
-    Function SetValue(ByVal valName As String, ByVal val) As Boolean
+    Function SetValue(ByVal valName As String, ByVal val As Object) As Boolean
         For tagstruct = 0 To plugin_struct.Length - 1
             For value = 0 To plugin_struct(tagstruct).values.Length - 1
                 ' Spaces are ignored because the group control names drop them while the value
@@ -698,7 +698,7 @@ Partial Public Class ExampleLibrary
         Next
         Return False
     End Function
-    Function SetOption(ByVal valName As String, ByVal val) As Boolean
+    Function SetOption(ByVal valName As String, ByVal val As Object) As Boolean
         For tagstruct = 0 To plugin_struct.Length - 1
             For value = 0 To plugin_struct(tagstruct).values.Length - 1
                 If plugin_struct(tagstruct).values(value).name.Replace(" ", "") = valName.Replace(" ", "") Then
@@ -718,7 +718,7 @@ Partial Public Class ExampleLibrary
     End Function
     Function Structs(ByVal name As String) As TAG_STRUCT
         Dim x As Integer
-        While (plugin_struct(x).name <> name)
+        While (x < plugin_struct.Length AndAlso plugin_struct(x).name <> name)
             x += 1
         End While
         If (x = plugin_struct.Length) Then
