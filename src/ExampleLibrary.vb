@@ -449,6 +449,7 @@ Partial Public Class ExampleLibrary
         ' so edits go straight to disk.
         Dim fs As New FileStream(entity.Maps.map(EntityPluginMapNumber).filePath, FileMode.Open)
         Dim br As New BinaryReader(fs)
+        Try
         For value = 0 To plugin_struct(0).values.Length - 1
             br.BaseStream.Seek(entity.Maps.map(EntityPluginMapNumber).SelectedMeta.offset + plugin_struct(0).values(value).offset, SeekOrigin.Begin)
             Select Case plugin_struct(0).values(value).type
@@ -481,16 +482,19 @@ Partial Public Class ExampleLibrary
             End Select
 
         Next
+        Finally
         br.Close()
         br = Nothing
         fs.Close()
         fs = Nothing
+        End Try
     End Function
     Function WriteTag()
         Dim fs As New FileStream(entity.Maps.map(EntityPluginMapNumber).filePath, FileMode.Open)
         Dim bw As New BinaryWriter(fs)
         ' Every value of the main struct is rewritten from plugin_struct(0), not just the edited
         ' one. Values that fail to convert stop the writes that follow them.
+        Try
         For value = 0 To plugin_struct(0).values.Length - 1
             bw.BaseStream.Seek(entity.Maps.map(EntityPluginMapNumber).SelectedMeta.offset + plugin_struct(0).values(value).offset, SeekOrigin.Begin)
             Select Case plugin_struct(0).values(value).type
@@ -557,15 +561,20 @@ Partial Public Class ExampleLibrary
             End Select
 
         Next
+        Finally
         bw.Close()
         bw = Nothing
         fs.Close()
         fs = Nothing
+        End Try
     End Function
     Function WriteReflexive(ByVal type As String, ByVal num As Integer)
+        ' num is the ComboBox's SelectedIndex, -1 while no element is chosen: nothing to write to.
+        If num < 0 Then Exit Function
         Dim fs As New FileStream(entity.Maps.map(EntityPluginMapNumber).filePath, FileMode.Open)
         Dim bw As New BinaryWriter(fs)
         Dim offset_
+        Try
         For cont = 0 To plugin_struct(0).values.Length - 1
             If plugin_struct(0).values(cont).name = type Then
                 offset_ = plugin_struct(0).values(cont).data
@@ -623,16 +632,19 @@ Partial Public Class ExampleLibrary
             End Select
 
         Next
+        Finally
         bw.Close()
         bw = Nothing
         fs.Close()
         fs = Nothing
+        End Try
     End Function
     Function ReadReflexive(ByVal type As String, ByVal num As Integer)
         Dim fs As New FileStream(entity.Maps.map(EntityPluginMapNumber).filePath, FileMode.Open)
         Dim br As New BinaryReader(fs)
         Dim i As Integer
         Dim offset_, returnVal As Object
+        Try
         For cont = 0 To plugin_struct(0).values.Length - 1
             If plugin_struct(0).values(cont).name = type Then
                 offset_ = plugin_struct(0).values(cont).data
@@ -679,10 +691,12 @@ Partial Public Class ExampleLibrary
             End Select
 
         Next
+        Finally
         br.Close()
         br = Nothing
         fs.Close()
         fs = Nothing
+        End Try
         Return returnVal
     End Function
     Function SetValue(ByVal valName As String, ByVal val As Object) As Boolean
@@ -753,7 +767,7 @@ Partial Public Class ExampleLibrary
                 bw.Write(zero_val)
                 bw.Write(zero_val)
             Else
-                Dim my_let As Short = CShort(AscW(str.Chars(i)))
+                Dim my_let As UShort = CUShort(AscW(str.Chars(i)))
                 bw.Write(my_let)
             End If
         Next

@@ -82,6 +82,10 @@ Public Class PluginTests
             {TagOffset + &H64, BitConverter.GetBytes(777)},
             {TagOffset + &H68, BitConverter.GetBytes(0S)},
             {TagOffset + &H4, Text.Encoding.ASCII.GetBytes("jeep" + New String(ChrW(0), 28))}})
+        ' Text that is no number fails the write, and the map is not left locked.
+        plugin.SetValue("Speed", "fast")
+        Assert.Throws(Of InvalidCastException)(Function() plugin.WriteTag())
+        File.Open(mapFile, FileMode.Open, FileAccess.ReadWrite, FileShare.None).Close()
     End Sub
 
     <Fact>
@@ -108,9 +112,14 @@ Public Class PluginTests
     <Fact>
     Public Sub EditingAnElementFieldWritesThatElementOnly()
         Dim plugin = RunOnSampleTag()
+        ' With no element chosen yet there is nothing to write to.
+        Find(Of TextBox)(plugin, "GripTextBox").Text = "7"
         ChooseWheel(plugin, 1)
         Find(Of TextBox)(plugin, "GripTextBox").Text = "99"
         AssertMapHolds(New Dictionary(Of Integer, Byte()) From {{Elements + 12 + 4, BitConverter.GetBytes(99S)}})
+        plugin.SetValue("Grip", "")
+        Assert.Throws(Of InvalidCastException)(Function() plugin.WriteReflexive("Wheel", 1))
+        File.Open(mapFile, FileMode.Open, FileAccess.ReadWrite, FileShare.None).Close()
     End Sub
 
     <Fact>
