@@ -341,24 +341,24 @@ Partial Public Class ExampleLibrary
             If TypeOf sender Is ComboBox = True Then
                 If userDidIt = True Then
                     Dim compsender As ComboBox = CType(sender, ComboBox)
-                    Dim hax As String = compsender.Name
-                    Dim hax2 As Integer = compsender.SelectedIndex
+                    Dim comboName As String = compsender.Name
+                    Dim elementIndex As Integer = compsender.SelectedIndex
                     ' The struct name is recovered by cutting the control name at "ComboBox".
                     ' Struct names must therefore not themselves contain that word.
-                    ReadReflexive(Mid(compsender.Name, 1, compsender.Name.IndexOf("ComboBox")), hax2)
+                    ReadReflexive(Mid(compsender.Name, 1, compsender.Name.IndexOf("ComboBox")), elementIndex)
                     ' The whole UI is rebuilt so the fields show the element just read. This
                     ' creates a new ComboBox with no selection.
                     Me.Controls.Clear()
                     LoadPluginUI()
                     For cont = 0 To Me.Controls.Count - 1
-                        If Me.Controls(cont).Name = hax Then
+                        If Me.Controls(cont).Name = comboName Then
                             compsender = CType(Me.Controls(cont), ComboBox)
                             ' Setting SelectedIndex on the new ComboBox raises
                             ' SelectedIndexChanged again. Clearing userDidIt first stops that
                             ' event from reading and rebuilding a second time. Only a click sets
                             ' it back.
                             userDidIt = False
-                            compsender.SelectedIndex = hax2
+                            compsender.SelectedIndex = elementIndex
                             Exit Sub
                         End If
                     Next
