@@ -401,21 +401,21 @@ Partial Public Class ExampleLibrary
                     Next
                 End If
             ElseIf TypeOf sender Is RadioButton = True Then
-                Dim cbox As RadioButton = CType(sender, RadioButton)
+                Dim radbut As RadioButton = CType(sender, RadioButton)
                 ' Checking one radio button unchecks the previous one, which also raises
                 ' CheckedChanged. Only the checked one stores its option value, but both calls
                 ' write the struct back.
-                If cbox.Checked = True Then
-                    cbox.Checked = SetValue(Mid(cbox.Parent.Name, 1, cbox.Parent.Name.IndexOf("Group")), cbox.Tag)
+                If radbut.Checked = True Then
+                    radbut.Checked = SetValue(Mid(radbut.Parent.Name, 1, radbut.Parent.Name.IndexOf("Group")), radbut.Tag)
                 End If
-                If cbox.Parent.Parent.Name = "MainGroupBox" Then
+                If radbut.Parent.Parent.Name = "MainGroupBox" Then
                     WriteTag()
                 Else
 
                     For cont = 0 To Me.Controls.Count - 1
-                        If Mid(cbox.Parent.Parent.Name, 1, cbox.Parent.Parent.Name.IndexOf("GroupBox")) + "ComboBox" = Me.Controls(cont).Name Then
+                        If Mid(radbut.Parent.Parent.Name, 1, radbut.Parent.Parent.Name.IndexOf("GroupBox")) + "ComboBox" = Me.Controls(cont).Name Then
                             Dim msender As ComboBox = CType(Me.Controls(cont), ComboBox)
-                            WriteReflexive(Mid(cbox.Parent.Parent.Name, 1, cbox.Parent.Parent.Name.IndexOf("GroupBox")), msender.SelectedIndex)
+                            WriteReflexive(Mid(radbut.Parent.Parent.Name, 1, radbut.Parent.Parent.Name.IndexOf("GroupBox")), msender.SelectedIndex)
                             Exit Sub
                         End If
                     Next
