@@ -239,7 +239,7 @@ Partial Public Class ExampleLibrary
                         ' The options are laid out in two columns, so the row count is n \ 2 + n
                         ' Mod 2. Example: 5 options give 3 rows, and 30 + 75 + 5 = 110 pixels of
                         ' height.
-                        groupb.Height = 30 + CType((((plugin_struct(tagstruct).values(value).offset_options.Length) \ 2) + (plugin_struct(tagstruct).values(value).offset_options.Length Mod 2)) * 25, Integer) + 5
+                        groupb.Height = 30 + ((plugin_struct(tagstruct).values(value).offset_options.Length \ 2) + (plugin_struct(tagstruct).values(value).offset_options.Length Mod 2)) * 25 + 5
                         groupb.Location = New Point(offsx, offsy)
                         groupb.TabIndex = ctrlid
                         ctrlid += 1
@@ -277,7 +277,7 @@ Partial Public Class ExampleLibrary
                         offsy += groupb.Height + 5
                         offsx = 10
 
-                        ctrlid += CType(plugin_struct(tagstruct).values(value).offset_options.Length, Integer)
+                        ctrlid += plugin_struct(tagstruct).values(value).offset_options.Length
                     Case "bitmask32"
                         Dim groupb As New GroupBox
                         groupb.Tag = plugin_struct(tagstruct).values(value).offset
@@ -286,7 +286,7 @@ Partial Public Class ExampleLibrary
                         groupb.Width = Me.Width - 37
                         ' Same two-column row count as the id groups, with a 25-pixel top margin.
                         ' Example: 4 flags give 2 rows, so 25 + 50 = 75.
-                        groupb.Height = 25 + CType((((plugin_struct(tagstruct).values(value).offset_options.Length) \ 2) + (plugin_struct(tagstruct).values(value).offset_options.Length Mod 2)) * 25, Integer)
+                        groupb.Height = 25 + ((plugin_struct(tagstruct).values(value).offset_options.Length \ 2) + (plugin_struct(tagstruct).values(value).offset_options.Length Mod 2)) * 25
                         groupb.TabIndex = ctrlid
                         groupb.Location = New Point(offsx, offsy)
                         groupb.FlatStyle = FlatStyle.System
@@ -321,7 +321,7 @@ Partial Public Class ExampleLibrary
                         Next
                         gb.Controls.Add(groupb)
                         offsy += groupb.Height + 5
-                        ctrlid += CType(plugin_struct(tagstruct).values(value).offset_options.Length, Integer)
+                        ctrlid += plugin_struct(tagstruct).values(value).offset_options.Length
                         offsx = 10
 
                 End Select
