@@ -433,7 +433,6 @@ Partial Public Class ExampleLibrary
     Function ReadString(ByRef br As IO.BinaryReader, ByVal size As Int64) As String
         Dim x As Int64
         Dim vals(size) As Char
-        Dim returnstring As String
         While x < size
             vals(x) = br.ReadChar
             ' Reading stops at the first null character. ReadChar uses the reader's encoding, so
@@ -441,8 +440,7 @@ Partial Public Class ExampleLibrary
             If vals(x) = Chr(0) Then Exit While
             x += 1
         End While
-        returnstring = vals
-        Return returnstring
+        Return vals
     End Function
     Function ReadTagForPlugin()
         ' FileMode.Open requires the map file to exist. Each read and write opens and closes it,
@@ -643,7 +641,7 @@ Partial Public Class ExampleLibrary
         Dim fs As New FileStream(entity.Maps.map(EntityPluginMapNumber).filePath, FileMode.Open)
         Dim br As New BinaryReader(fs)
         Dim i As Integer
-        Dim offset_, returnVal As Object
+        Dim offset_ As Object
         Try
         For cont = 0 To plugin_struct(0).values.Length - 1
             If plugin_struct(0).values(cont).name = type Then
@@ -697,7 +695,6 @@ Partial Public Class ExampleLibrary
         fs.Close()
         fs = Nothing
         End Try
-        Return returnVal
     End Function
     Function SetValue(ByVal valName As String, ByVal val As Object) As Boolean
         For tagstruct = 0 To plugin_struct.Length - 1
