@@ -158,7 +158,7 @@ Partial Public Class ExampleLibrary
         Next
     End Function
     Function LoadPluginUI()
-        Const X As Integer = 2
+        Const posx As Integer = 2
         Dim count As Integer
         Dim posy As Integer = 0
         Dim ctrlid As Integer = 0
@@ -176,7 +176,7 @@ Partial Public Class ExampleLibrary
                 combo = New ComboBox
                 Dim lab As New Label
                 lab.Text = plugin_struct(tagstruct).name
-                lab.Location = New Point(2, posy)
+                lab.Location = New Point(posx, posy)
                 lab.Width = plugin_struct(tagstruct).name.Length * 7
                 lab.BackColor = Color.Transparent
                 combo.Name = plugin_struct(tagstruct).name + "ComboBox"
@@ -196,7 +196,7 @@ Partial Public Class ExampleLibrary
                 Me.Controls.Add(combo)
                 posy += 30
             End If
-            gb.Location = New Point(2, posy + 10)
+            gb.Location = New Point(posx, posy + 10)
             Dim offsx = 10, offsy As Integer = 25
             For value = 0 To plugin_struct(tagstruct).values.Length - 1
                 Select Case plugin_struct(tagstruct).values(value).type
