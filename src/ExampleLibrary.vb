@@ -122,16 +122,15 @@ Partial Public Class ExampleLibrary
         ' in it.
         ReDim plugin_struct(entries.Count - 1)
         For plug_struct = 0 To entries.Count - 1
-            Dim nodeLists(entries.Count) As XmlNodeList
-            nodeLists(plug_struct) = entries(plug_struct).ChildNodes
-            plugin_struct(plug_struct).name = nodeLists(plug_struct)(0).InnerText
-            plugin_struct(plug_struct).size = Val(nodeLists(plug_struct)(1).InnerText)
+            Dim nodeList As XmlNodeList = entries(plug_struct).ChildNodes
+            plugin_struct(plug_struct).name = nodeList(0).InnerText
+            plugin_struct(plug_struct).size = Val(nodeList(1).InnerText)
             ' The first two children of a struct are its name and size, so Count - 2 value entries
             ' remain and the upper bound is Count - 3. A struct with only a name and size gets an
             ' empty array, and the loop below does not run.
-            ReDim plugin_struct(plug_struct).values(nodeLists(plug_struct).Count - 3)
-            For value_entry = 0 To nodeLists(plug_struct).Count - 3
-                Dim valueLists As XmlNodeList = nodeLists(plug_struct)(value_entry + 2).ChildNodes
+            ReDim plugin_struct(plug_struct).values(nodeList.Count - 3)
+            For value_entry = 0 To nodeList.Count - 3
+                Dim valueLists As XmlNodeList = nodeList(value_entry + 2).ChildNodes
                 plugin_struct(plug_struct).values(value_entry).type = valueLists.Item(0).InnerText
                 ' The offset text carries a two-character prefix that Mid strips before hex
                 ' parsing, so "0x1C" becomes "1C" and parses to 28. The offset is relative to the
